@@ -24,8 +24,8 @@ Public Class Class_EColor
         Me.mycol.A = Me.my_a
 
 
-        ' Brightness is computed once here and refreshed by the R, G, B and Color setters, so L
-        ' can return the cached value.
+        ' Brightness is computed once here and refreshed by the R, G, B, Color and HexColor
+        ' setters, so L can return the cached value.
         Me.my_light = CalcLight()
 
     End Sub
@@ -152,6 +152,7 @@ Public Class Class_EColor
                 mycol.R = my_r
             Catch
             End Try
+            Me.my_light = CalcLight()
 
 
         End Set

@@ -281,6 +281,40 @@ Public Class Class_Structure
         End Set
     End Property
     ''' <summary>
+    ''' Draws one stone and returns it. The box is the nominal size times myscale in pixels, each
+    ''' side shortened by a random share of up to mywvar or myhvar when its variation is on. The
+    ''' variances and band widths are shares of the shorter side, so 0.03 of a 21-pixel side is
+    ''' 0.63, and each side gets one edge point per nominal unit.
+    ''' </summary>
+    Public Function GetStructure() As WriteableBitmap
+        Dim rand As New Random
+        Dim lw As Double = mysw * myscale
+        Dim lh As Double = mysh * myscale
+        Dim lmin As Double
+
+        If myusewvar Then
+            lw -= lw * rand.NextDouble * mywvar
+        End If
+        If myusehvar Then
+            lh -= lh * rand.NextDouble * myhvar
+        End If
+        lmin = Math.Min(lw, lh)
+
+        mylcw = mylightwidth * lmin
+        myscw = myshadwidth * lmin
+        myssw = myscw
+        mycnthr = lw / myscale
+        mycntvr = lh / myscale
+        ' Calculate_Points walks each side from 2 * OPixVariance to the outer frame less that, a
+        ' range as long as its usable width and height.
+        oframe = New Size(lw + 2 * myvo * lmin, lh + 2 * myvo * lmin)
+        iframe = New Size(lw - 2 * myvi * lmin, lh - 2 * myvi * lmin)
+
+        Calculate_Points(lw, lh, myvo * lmin, myvi * lmin)
+        Create_Structure()
+        Return mystruct
+    End Function
+    ''' <summary>
     ''' Builds the outline inside an outer band OPixVariance wide around a StructWidth by
     ''' StructHeight box. It places the centre and eight corner points and nudges each corner pair
     ''' inward. It then walks the four sides clockwise, creating edge points whose positions follow
@@ -847,14 +881,17 @@ Public Class Class_Structure
 
         mystruct = New WriteableBitmap(CInt(myswidth + myssw), CInt(mysheight + myssw), 96, 96, PixelFormats.Bgra32, Nothing)
 
-        ' Random crop of the base texture, exactly the size of the box. Random.Next throws for a
-        ' negative bound, so the texture must be at least myswidth by mysheight pixels. The same
-        ' holds for every structure, shadow and light bitmap below.
-        Dim texrect As Int32Rect = New Int32Rect(rand.Next(mytex.PixelWidth - myswidth), rand.Next(mytex.PixelHeight - mysheight), CInt(myswidth), CInt(mysheight))
-
         Dim lstruc As WriteableBitmap = mytex
 
-        brush1 = New ImageBrush(New CroppedBitmap(lstruc, texrect))
+        ' Random crop of the base texture, exactly the size of the box, taken only when the
+        ' texture is used. Random.Next throws for a negative bound, so the texture must be at
+        ' least myswidth by mysheight pixels. The same holds for every structure, shadow and light
+        ' bitmap below.
+        If Not lusecol Then
+            Dim texrect As Int32Rect = New Int32Rect(rand.Next(mytex.PixelWidth - myswidth), rand.Next(mytex.PixelHeight - mysheight), CInt(myswidth), CInt(mysheight))
+
+            brush1 = New ImageBrush(New CroppedBitmap(lstruc, texrect))
+        End If
 
         ' Each layer gets its own random crop and an opacity of mystdens times a falling weight.
         ' With three layers and mystdens 0.3, the opacities are 0.3, 0.2 and 0.1.

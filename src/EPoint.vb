@@ -25,6 +25,20 @@ Public Class EPoint
     Private myoffset As Size
     Private myside As Side
 
+    ''' <summary>
+    ''' Without Number and IsEdge, as for the centre point, they keep 0 and False.
+    ''' </summary>
+    Public Sub New(ByVal X As Double, ByVal Y As Double, ByVal PSide As Side, Optional ByVal Number As Short = 0, Optional ByVal IsEdge As Boolean = False)
+        mypoint = New Point(X, Y)
+        myside = PSide
+        mynum = Number
+        myisedge = IsEdge
+    End Sub
+
+    Public Sub New(ByVal Point As Point, ByVal PSide As Side)
+        mypoint = Point
+        myside = PSide
+    End Sub
 
     Public Property Point() As Point
         Get
