@@ -291,6 +291,8 @@ Public Class Class_Structure
         Dim lw As Double = mysw * myscale
         Dim lh As Double = mysh * myscale
         Dim lmin As Double
+        Dim lopv As Double
+        Dim lipv As Double
 
         If myusewvar Then
             lw -= lw * rand.NextDouble * mywvar
@@ -299,6 +301,8 @@ Public Class Class_Structure
             lh -= lh * rand.NextDouble * myhvar
         End If
         lmin = Math.Min(lw, lh)
+        lopv = myvo * lmin
+        lipv = myvi * lmin
 
         mylcw = mylightwidth * lmin
         myscw = myshadwidth * lmin
@@ -307,10 +311,10 @@ Public Class Class_Structure
         mycntvr = lh / myscale
         ' Calculate_Points walks each side from 2 * OPixVariance to the outer frame less that, a
         ' range as long as its usable width and height.
-        oframe = New Size(lw + 2 * myvo * lmin, lh + 2 * myvo * lmin)
-        iframe = New Size(lw - 2 * myvi * lmin, lh - 2 * myvi * lmin)
+        oframe = New Size(lw + 2 * lopv, lh + 2 * lopv)
+        iframe = New Size(lw - 2 * lipv, lh - 2 * lipv)
 
-        Calculate_Points(lw, lh, myvo * lmin, myvi * lmin)
+        Calculate_Points(lw, lh, lopv, lipv)
         Create_Structure()
         Return mystruct
     End Function
