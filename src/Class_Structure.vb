@@ -609,7 +609,7 @@ Public Class Class_Structure
                         Else
                             ldir = -1
                         End If
-                        lsvar = rand.NextDouble * va * ldir
+                        lsvar = rand.NextDouble * (va / (mycnthr / 4)) * ldir
                         lseg.X = lsside.X + lsvar
                 End Select
 
@@ -680,7 +680,7 @@ Public Class Class_Structure
                         Else
                             ldir = -1
                         End If
-                        lsvar = rand.NextDouble * va * ldir
+                        lsvar = rand.NextDouble * (va / (mycnthr / 4)) * ldir
                         lseg.Y = lsside.Y + lsvar
                 End Select
                 ' Clamps between the inner bottom limit and oframe.Height.
@@ -748,7 +748,7 @@ Public Class Class_Structure
                         Else
                             ldir = -1
                         End If
-                        lsvar = rand.NextDouble * va * ldir
+                        lsvar = rand.NextDouble * (va / (mycnthr / 4)) * ldir
                         lseg.X = lsside.X - lsvar
                 End Select
                 ' Clamps between the inner left limit and a small random margin right of x = 0.
