@@ -810,8 +810,6 @@ Public Class Class_Structure
         Dim sb As SolidColorBrush
         Dim strtd As LinearGradientBrush
         Dim strtl As LinearGradientBrush
-        Dim scw As Double
-        Dim lcw As Double
         Dim lusecol As Boolean
         Dim pnstart As Boolean
         Dim pensh As Pen
@@ -857,11 +855,6 @@ Public Class Class_Structure
         ' unit is one pixel.
         Dim bmp1 As RenderTargetBitmap = New RenderTargetBitmap(CInt(myswidth + myssw), CInt(mysheight + myssw), 96, 96, PixelFormats.Pbgra32)
         Dim pxstride As Int32
-
-        ' scw (from mylcw) sets how deep the light band reaches inward, and lcw (from myscw) does
-        ' the same for the shadow band.
-        scw = CDbl(mylcw)
-        lcw = CDbl(myscw)
 
         pnstart = False
 
@@ -1014,7 +1007,7 @@ Public Class Class_Structure
 
 
             ' Light band: follows the outline from corner 7 up the left side and along the top to
-            ' corner 3. It then returns along a parallel inner line (pnts), offset inward by scw,
+            ' corner 3. It then returns along a parallel inner line (pnts), offset inward by mylcw,
             ' forming a closed strip.
             pathFigure1 = New PathFigure
             pathGeometry1 = New PathGeometry
@@ -1054,15 +1047,15 @@ Public Class Class_Structure
                 ' pntLowerShadow for the shadow band to join.
                 If pnstart Then
 
-                    tPnt.X = localpnt2.X + scw * 0.5 + rand.NextDouble * scw * 0.25
+                    tPnt.X = localpnt2.X + mylcw * 0.5 + rand.NextDouble * mylcw * 0.25
                     deltaY = myEPoints(7).Y - localpnt2.Y
                     tPnt.Y += deltaY * 0.75 + rand.NextDouble * deltaY * 0.25
                     pntLowerShadow = tPnt
                     pnstart = False
                 Else
-                    ' The other left inner points lie 0.65 to 1.0 times scw inside their edge
+                    ' The other left inner points lie 0.65 to 1.0 times mylcw inside their edge
                     ' points.
-                    tPnt.X = localpnt2.X + scw * 0.65 + rand.NextDouble * scw * 0.35
+                    tPnt.X = localpnt2.X + mylcw * 0.65 + rand.NextDouble * mylcw * 0.35
                 End If
 
                 If mydrawpoints Then
@@ -1121,22 +1114,22 @@ Public Class Class_Structure
                 If pnstart Then
 
                     ' The first top inner point is placed diagonally in from corner 1: 35–60% of
-                    ' its gap across. It also sits below both the edge point's scw offset and a
+                    ' its gap across. It also sits below both the edge point's mylcw offset and a
                     ' similar share of corner 8's gap, so the strip turns the corner smoothly.
                     deltaY = Math.Abs(myEPoints(1).X - localpnt2.X)
                     tPnt.X = myEPoints(1).X + deltaY * 0.35 + rand.NextDouble * (deltaY * 0.25)
                     deltaY = Math.Abs(myEPoints(8).Y - localpnt2.Y)
-                    tPnt.Y = Math.Max(localpnt2.Y + scw * 0.65 + rand.NextDouble * scw * 0.35, myEPoints(8).Y + deltaY * 0.35 + rand.NextDouble * (deltaY * 0.25))
+                    tPnt.Y = Math.Max(localpnt2.Y + mylcw * 0.65 + rand.NextDouble * mylcw * 0.35, myEPoints(8).Y + deltaY * 0.35 + rand.NextDouble * (deltaY * 0.25))
 
                     pnstart = False
 
                 ElseIf mySPoints(spnt + 1).PSide = EPoint.Side.Right Then
-                    tPnt.Y = Math.Max(localpnt2.Y, myEPoints(3).Y) + scw * 0.5 + rand.NextDouble * scw * 0.25
+                    tPnt.Y = Math.Max(localpnt2.Y, myEPoints(3).Y) + mylcw * 0.5 + rand.NextDouble * mylcw * 0.25
                     deltaY = myEPoints(3).X - localpnt2.X
                     tPnt.X += deltaY * 0.55 + rand.NextDouble * deltaY * 0.25
                     pntFirstRim = tPnt
                 Else
-                    tPnt.Y = localpnt2.Y + scw * 0.65 + rand.NextDouble * scw * 0.35
+                    tPnt.Y = localpnt2.Y + mylcw * 0.65 + rand.NextDouble * mylcw * 0.35
                 End If
 
                 If mydrawpoints Then
@@ -1181,7 +1174,7 @@ Public Class Class_Structure
 
 
             ' Shadow band: same pattern, from corner 3 down the right side and along the bottom to
-            ' corner 7, with inner points offset by lcw. On the first pass the drop-edge figures
+            ' corner 7, with inner points offset by myscw. On the first pass the drop-edge figures
             ' in pathFigure2 are built alongside it.
             pnts = New List(Of Point)
             pnts2 = New List(Of Point)
@@ -1240,9 +1233,9 @@ Public Class Class_Structure
                     tPnt = pntFirstRim
                 Else
                     tPnt.Y = localpnt2.Y
-                    ' The other right inner points lie 0.65 to 1.0 times lcw left of their edge
+                    ' The other right inner points lie 0.65 to 1.0 times myscw left of their edge
                     ' points.
-                    tPnt.X = localpnt2.X - lcw * 0.65 - rand.NextDouble * lcw * 0.35
+                    tPnt.X = localpnt2.X - myscw * 0.65 - rand.NextDouble * myscw * 0.35
                 End If
 
                 If mydrawpoints Then
@@ -1389,9 +1382,9 @@ Public Class Class_Structure
                     tPnt = pntLowerShadow
                 Else
                     tPnt.X = localpnt2.X
-                    ' The other bottom inner points lie 0.65 to 1.0 times lcw above their edge
+                    ' The other bottom inner points lie 0.65 to 1.0 times myscw above their edge
                     ' points.
-                    tPnt.Y = localpnt2.Y - lcw * 0.65 - rand.NextDouble * lcw * 0.35
+                    tPnt.Y = localpnt2.Y - myscw * 0.65 - rand.NextDouble * myscw * 0.35
                 End If
 
                 ' The first bottom inner point's X is limited to that of the last entry in pnts,
