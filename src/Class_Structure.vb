@@ -878,26 +878,22 @@ Public Class Class_Structure
 
         mystruct = New WriteableBitmap(CInt(myswidth + myssw), CInt(mysheight + myssw), 96, 96, PixelFormats.Bgra32, Nothing)
 
-        Dim lstruc As WriteableBitmap = mytex
-
         ' Random crop of the base texture, exactly the size of the box, taken only when the
         ' texture is used. Random.Next throws for a negative bound, so the texture must be at
         ' least myswidth by mysheight pixels. The same holds for every structure, shadow and light
         ' bitmap below.
         If Not lusecol Then
-            Dim texrect As Int32Rect = New Int32Rect(rand.Next(mytex.PixelWidth - myswidth), rand.Next(mytex.PixelHeight - mysheight), CInt(myswidth), CInt(mysheight))
+            Dim texrect As Int32Rect = New Int32Rect(rand.Next(mytex.PixelWidth - myswidth), rand.Next(mytex.PixelHeight - mysheight), myswidth, mysheight)
 
-            brush1 = New ImageBrush(New CroppedBitmap(lstruc, texrect))
+            brush1 = New ImageBrush(New CroppedBitmap(mytex, texrect))
         End If
 
         ' Each layer gets its own random crop and an opacity of mystdens times a falling weight.
         ' With three layers and mystdens 0.3, the opacities are 0.3, 0.2 and 0.1.
         For Each lb In mystructs
-            Dim lstruc2 As WriteableBitmap = lb
+            Dim texrect2 As Int32Rect = New Int32Rect(rand.Next(lb.PixelWidth - myswidth), rand.Next(lb.PixelHeight - mysheight), myswidth, mysheight)
 
-            Dim texrect2 As Int32Rect = New Int32Rect(rand.Next(lb.PixelWidth - myswidth), rand.Next(lb.PixelHeight - mysheight), CInt(myswidth), CInt(mysheight))
-
-            hb4 = New ImageBrush(New CroppedBitmap(lstruc2, texrect2))
+            hb4 = New ImageBrush(New CroppedBitmap(lb, texrect2))
             hb4.Opacity = mystdens * alpha
             lbrushes.Add(hb4)
             alpha -= 1 / mystructs.Count
@@ -989,19 +985,15 @@ Public Class Class_Structure
         ' Dividing the densities by myloops keeps the total similar: shadow density 0.3 over 3
         ' passes gives 0.1 per pass.
         For cc = 1 To myloops
-            rect = New Int32Rect(rand.Next(myshadow.PixelWidth - myswidth), rand.Next(myshadow.PixelHeight - mysheight), CInt(myswidth), CInt(mysheight))
+            rect = New Int32Rect(rand.Next(myshadow.PixelWidth - myswidth), rand.Next(myshadow.PixelHeight - mysheight), myswidth, mysheight)
 
-            lstruc = myshadow
+            sopct = New ImageBrush(New CroppedBitmap(myshadow, rect))
 
-            sopct = New ImageBrush(New CroppedBitmap(lstruc, rect))
-
-            rect = New Int32Rect(rand.Next(mylight.PixelWidth - myswidth), rand.Next(mylight.PixelHeight - mysheight), CInt(myswidth), CInt(mysheight))
-
-            lstruc = mylight
+            rect = New Int32Rect(rand.Next(mylight.PixelWidth - myswidth), rand.Next(mylight.PixelHeight - mysheight), myswidth, mysheight)
 
             sopct.Opacity = mysdens / myloops
 
-            brush1 = New ImageBrush(New CroppedBitmap(lstruc, rect))
+            brush1 = New ImageBrush(New CroppedBitmap(mylight, rect))
 
             brush1.Opacity = myldens / myloops
 
