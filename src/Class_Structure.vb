@@ -802,7 +802,7 @@ Public Class Class_Structure
         Dim spnt As Short
         Dim locen As Short
         Dim lbrushes As New List(Of ImageBrush)
-        Dim hb4 As ImageBrush
+        Dim layerbrush As ImageBrush
         Dim lcol As Color
         Dim myBrush As SolidColorBrush
         Dim dc As DrawingContext
@@ -823,7 +823,7 @@ Public Class Class_Structure
         Dim cc As Integer
         Dim pntFirstRim As New Point
         Dim pntLowerShadow As New Point
-        Dim deltaY As Double
+        Dim delta As Double
         Dim rand As Random
         Dim tPnt As Point
         Dim brush1 As ImageBrush
@@ -893,9 +893,9 @@ Public Class Class_Structure
         For Each lb In mystructs
             Dim texrect2 As Int32Rect = New Int32Rect(rand.Next(lb.PixelWidth - myswidth), rand.Next(lb.PixelHeight - mysheight), myswidth, mysheight)
 
-            hb4 = New ImageBrush(New CroppedBitmap(lb, texrect2))
-            hb4.Opacity = mystdens * alpha
-            lbrushes.Add(hb4)
+            layerbrush = New ImageBrush(New CroppedBitmap(lb, texrect2))
+            layerbrush.Opacity = mystdens * alpha
+            lbrushes.Add(layerbrush)
             alpha -= 1 / mystructs.Count
         Next
 
@@ -975,9 +975,9 @@ Public Class Class_Structure
             dc.DrawGeometry(brush1, Nothing, pathGeometry1)
         End If
 
-        For Each lrush As ImageBrush In lbrushes
+        For Each lbrush As ImageBrush In lbrushes
 
-            dc.DrawGeometry(lrush, Nothing, pathGeometry1)
+            dc.DrawGeometry(lbrush, Nothing, pathGeometry1)
 
         Next
 
@@ -1040,8 +1040,8 @@ Public Class Class_Structure
                 If pnstart Then
 
                     tPnt.X = localpnt2.X + mylcw * 0.5 + rand.NextDouble * mylcw * 0.25
-                    deltaY = myEPoints(7).Y - localpnt2.Y
-                    tPnt.Y += deltaY * 0.75 + rand.NextDouble * deltaY * 0.25
+                    delta = myEPoints(7).Y - localpnt2.Y
+                    tPnt.Y += delta * 0.75 + rand.NextDouble * delta * 0.25
                     pntLowerShadow = tPnt
                     pnstart = False
                 Else
@@ -1108,17 +1108,17 @@ Public Class Class_Structure
                     ' The first top inner point is placed diagonally in from corner 1: 35–60% of
                     ' its gap across. It also sits below both the edge point's mylcw offset and a
                     ' similar share of corner 8's gap, so the strip turns the corner smoothly.
-                    deltaY = Math.Abs(myEPoints(1).X - localpnt2.X)
-                    tPnt.X = myEPoints(1).X + deltaY * 0.35 + rand.NextDouble * (deltaY * 0.25)
-                    deltaY = Math.Abs(myEPoints(8).Y - localpnt2.Y)
-                    tPnt.Y = Math.Max(localpnt2.Y + mylcw * 0.65 + rand.NextDouble * mylcw * 0.35, myEPoints(8).Y + deltaY * 0.35 + rand.NextDouble * (deltaY * 0.25))
+                    delta = Math.Abs(myEPoints(1).X - localpnt2.X)
+                    tPnt.X = myEPoints(1).X + delta * 0.35 + rand.NextDouble * (delta * 0.25)
+                    delta = Math.Abs(myEPoints(8).Y - localpnt2.Y)
+                    tPnt.Y = Math.Max(localpnt2.Y + mylcw * 0.65 + rand.NextDouble * mylcw * 0.35, myEPoints(8).Y + delta * 0.35 + rand.NextDouble * (delta * 0.25))
 
                     pnstart = False
 
                 ElseIf mySPoints(spnt + 1).PSide = EPoint.Side.Right Then
                     tPnt.Y = Math.Max(localpnt2.Y, myEPoints(3).Y) + mylcw * 0.5 + rand.NextDouble * mylcw * 0.25
-                    deltaY = myEPoints(3).X - localpnt2.X
-                    tPnt.X += deltaY * 0.55 + rand.NextDouble * deltaY * 0.25
+                    delta = myEPoints(3).X - localpnt2.X
+                    tPnt.X += delta * 0.55 + rand.NextDouble * delta * 0.25
                     pntFirstRim = tPnt
                 Else
                     tPnt.Y = localpnt2.Y + mylcw * 0.65 + rand.NextDouble * mylcw * 0.35
