@@ -74,8 +74,7 @@ Public Class EPoint
         Get
             ' The result is offset minus point, not point minus offset: offset (100, 50) and point
             ' (30, 20) give (70, 30).
-            Dim Ret As New Point(myoffset.Width - mypoint.X, myoffset.Height - mypoint.Y)
-            Return Ret
+            Return New Point(myoffset.Width - mypoint.X, myoffset.Height - mypoint.Y)
 
         End Get
     End Property
