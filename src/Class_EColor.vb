@@ -128,8 +128,8 @@ Public Class Class_EColor
             Return "#" & Hex(Me.my_a).PadLeft(2, "0"c) & Hex(Me.my_r).PadLeft(2, "0"c) & Hex(Me.my_g).PadLeft(2, "0"c) & Hex(Me.my_b).PadLeft(2, "0"c)
         End Get
         Set(ByVal value As String)
-            ' A pair that is not valid hex makes CByte throw, and the Catch puts back the byte
-            ' fields from mycol and ends the setter without raising the error.
+            ' A pair that is not valid hex makes CByte throw, and the Catch sets Color to mycol,
+            ' which puts back the byte fields, and ends the setter without raising the error.
             Try
                 ' Nine characters are read as one skipped leading character plus AARRGGBB, and
                 ' eight as AARRGGBB alone. Any other length leaves the channels unchanged. Mid$
@@ -151,10 +151,7 @@ Public Class Class_EColor
                 mycol.B = my_b
                 mycol.R = my_r
             Catch
-                Me.my_a = mycol.A
-                Me.my_r = mycol.R
-                Me.my_g = mycol.G
-                Me.my_b = mycol.B
+                Me.Color = mycol
             End Try
             Me.my_light = CalcLight()
 
